@@ -1,0 +1,21 @@
+Imports System.Web.Http
+
+Public Class WebApiApplication
+    Inherits System.Web.HttpApplication
+
+
+    Public Property _logger As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
+
+
+    Protected Sub Application_Start()
+        GlobalConfiguration.Configure(AddressOf WebApiConfig.Register)
+    End Sub
+
+    Public Sub LoglException(ByVal exc As String)
+        NLog.GlobalDiagnosticsContext.Set("UserId", "")
+        NLog.GlobalDiagnosticsContext.Set("exc", exc.ToString())
+        _logger.Error(exc, exc, Nothing)
+        NLog.GlobalDiagnosticsContext.Clear()
+    End Sub
+
+End Class
