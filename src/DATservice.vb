@@ -20,7 +20,7 @@ Public Class DATservice
         Dim reply As New nordebex.objects.Status.Request
         Dim statusreply As New nordebex.objects.Status.Statusinfo
         Dim offerreply As New nordebex.objects.Status.Offer
-        Dim statusinfor As New List(Of nordebex.objects.Status.b)
+        Dim statusinfor As New List(Of nordebex.objects.Status.StatusEntry)
         Dim usedparts As New List(Of nordebex.objects.Status.Usedpart)
         Dim Offericon As Integer = 0
 
@@ -54,7 +54,7 @@ Public Class DATservice
                         If row.Item("Status").ToString = 10 Then
                             Offericon = 10
                         End If
-                        Dim items As New nordebex.objects.Status.b
+                        Dim items As New nordebex.objects.Status.StatusEntry
 
                         items.StatusNo = row.Item("UrlsStatus").ToString
                         items.StatusDescription = row.Item("beskrivelse").ToString

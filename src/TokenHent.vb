@@ -39,6 +39,8 @@ Public Class TokenHent
                     cmdInsert.ExecuteScalar()
                     conInsert.Close()
                 End Using
+            Else
+                Return Nothing
             End If
         End Using
         Return replay

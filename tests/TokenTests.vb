@@ -1,0 +1,33 @@
+Imports System.Net
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+Public Class TokenTests
+    <Fact>
+    Public Sub LogInGivesTokenAndWrongPasswordIsRefused()
+        Site.Sql("INSERT INTO DAT_Service_UserName (UserName, Password) VALUES ('anna', 'right')")
+        Dim ok = Site.Send("POST", "Token", New With {.Request = New With {.UserName = "anna", .Password = "right"}})
+        Assert.Equal(HttpStatusCode.Accepted, ok.Status)
+        Dim reply = JObject.Parse(ok.Body)
+        Assert.Equal(Today.AddDays(2), CDate(reply("Expexpires")))
+        Assert.Equal(1L, Site.Sql("SELECT COUNT(*) FROM DAT_Service_Token WHERE UserName = 'anna' AND Token = @p0", reply("Token").ToString()))
+
+        Dim wrong = Site.Send("POST", "Token", New With {.Request = New With {.UserName = "anna", .Password = "wrong"}})
+        Assert.Equal(HttpStatusCode.BadRequest, wrong.Status)
+        Assert.Equal("Username or Password wrong", JToken.Parse(wrong.Body).ToString())
+    End Sub
+
+    <Fact>
+    Public Sub ProtectedCallRefusesWrongAndExpiredToken()
+        Dim partner = Site.Login()
+        Dim wrong As New Dictionary(Of String, String) From {{"UserName", partner("UserName")}, {"Token", "not-a-token"}}
+        Dim answer = Site.Send("GET", "ordre", headers:=wrong)
+        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
+        Assert.Equal("Error Token", JToken.Parse(answer.Body).ToString())
+
+        Site.Sql("UPDATE DAT_Service_Token SET Expexpires = @p0 WHERE Token = @p1", Today.AddDays(-1), partner("Token"))
+        answer = Site.Send("GET", "status/1", headers:=partner)
+        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
+        Assert.Equal("Token Expires", JToken.Parse(answer.Body).ToString())
+    End Sub
+End Class
