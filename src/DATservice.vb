@@ -311,7 +311,8 @@ Public Class DATservice
                         .Insurance = Insurance,
                         .OrderInfo = orderinfo,
                         .OwnerInfo = Ownerinfo,
-                        .ProdInfo = prodinfo
+                        .ProdInfo = prodinfo,
+                        .ShiptoInfo = shipinfo
                     }
 
                 list.Add(request)
@@ -319,6 +320,7 @@ Public Class DATservice
                     sqlCon1.Open()
                     Dim updatesql = New SqlCommand("update  ExternData set  EdiHentet='true' where id =@id", sqlCon1)
                     updatesql.Parameters.AddWithValue("id", item.item("id").ToString)
+                    updatesql.ExecuteNonQuery()
                     sqlCon1.Close()
                 End Using
             Next ' and of for each
@@ -454,6 +456,7 @@ Public Class DATservice
                     sqlCon1.Open()
                     Dim updatesql = New SqlCommand("update  tbl_LorvaNo_pakkeliste set  EdiHentet='true' where id =@id", sqlCon1)
                     updatesql.Parameters.AddWithValue("id", item.item("id").ToString)
+                    updatesql.ExecuteNonQuery()
                     sqlCon1.Close()
                 End Using
             Next ' and of for each
@@ -656,6 +659,7 @@ Public Class DATservice
                     SQLcmd2.Parameters.AddWithValue("EventType", item.StatusNo)
                     SQLcmd2.Parameters.AddWithValue("EventInformation", item.StatusDescription)
                     SQLcmd2.Parameters.AddWithValue("Externordrenr", id)
+                    SQLcmd2.ExecuteScalar()
 
                 Next
                 ' An empty Status list still returns "OK" with nothing inserted.
@@ -673,7 +677,7 @@ Public Class DATservice
     Function CleanInput(strIn As String) As String
         ' Replace invalid characters with empty strings. 
         Try
-            Return Regex.Replace(strIn, "[`~!@#$%^&*()_\-=+\[\]\{\}\|;:,'´./<>?\b\t\34]""", "")
+            Return Regex.Replace(strIn, "[`~!@#$%^&*()_\-=+\[\]\{\}\|;:,'´./<>?\b\t\34""]", "")
             ' If we fail when replacing invalid characters,  
             ' we should return Empty. 
         Catch e As Exception

@@ -11,7 +11,7 @@ Namespace Controllers
         Inherits ApiController
 
         ' GET: api/Offerreply
-        Function GetValues() As IEnumerable(Of String)
+        Function GetValues()
             Dim brugerid As String = HttpContext.Current.Request.Headers("UserName")
             Dim token As String = HttpContext.Current.Request.Headers("Token")
 
@@ -32,7 +32,7 @@ Namespace Controllers
         End Function
 
         ' POST: api/Offerreply
-        Function PostValue(<FromBody()> ByVal value As Offerreply) As IEnumerable(Of String)
+        Function PostValue(<FromBody()> ByVal value As Offerreply)
             Dim brugerid As String = HttpContext.Current.Request.Headers("UserName")
             Dim token As String = HttpContext.Current.Request.Headers("Token")
 

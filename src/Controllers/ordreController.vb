@@ -14,7 +14,7 @@ Namespace Controllers
         Inherits ApiController
 
         ' GET: api/ordre
-        Function GetValues() As IEnumerable(Of String)
+        Function GetValues()
             Dim brugerid As String = HttpContext.Current.Request.Headers("UserName")
             Dim token As String = HttpContext.Current.Request.Headers("Token")
 
