@@ -119,7 +119,7 @@ Public Class Freight
         ' NullValueHandling.Ignore leaves every Nothing property out of the request body instead
         ' of sending null.
         Dim json As String = JsonConvert.SerializeObject(GLSMap, New JsonSerializerSettings() With {.NullValueHandling = NullValueHandling.Ignore})
-        Dim url As New Uri("https://api.gls.dk/ws/DK/V1/CreateShipment")
+        Dim url As New Uri(ConfigurationManager.AppSettings("GLSShipmentUrl"))
         Dim jsonDataBytes = Encoding.UTF8.GetBytes(json)
 
         'send the GLSMap
