@@ -687,13 +687,39 @@ Public Class DATservice
         End Try
     End Function
 
+    ''' <summary>
+    ''' Reads the stored offer replies back, oldest first.
+    ''' </summary>
     Public Function nordebexOfferreply() As List(Of nordebex.objects.Status.Offerreply)
         Dim el As New List(Of nordebex.objects.Status.Offerreply)
-
+        Using sqlCon = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+            Dim ds As New DataSet
+            sqlCon.Open()
+            Dim sqlDa As New SqlDataAdapter(New SqlCommand("select * from DAT_service_Offerreply order by id", sqlCon))
+            sqlDa.Fill(ds, "DAT_service_Offerreply")
+            For Each row In ds.Tables(0).Rows
+                el.Add(New nordebex.objects.Status.Offerreply With {.Offerreply = row.Item("Offerreply").ToString, .Price = row.Item("Price").ToString, .DateTime = row.Item("DateTime"), .Comment = row.Item("Comment").ToString})
+            Next
+        End Using
         Return el
     End Function
+    ''' <summary>
+    ''' Stores a partner's offer reply and returns the new id, or an "Error" text.
+    ''' </summary>
     Public Function DATOfferreply(ByVal value As nordebex.objects.Status.Offerreply) As String
         Dim Lis As New nordebex.objects.Status.Offerreply
-        Return "OK"
+        Using sqlCon = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+            sqlCon.Open()
+            Dim SQLcmd = New SqlCommand("INSERT INTO DAT_service_Offerreply (Offerreply, Price, [DateTime], Comment) OUTPUT Inserted.id VALUES (@Offerreply, @Price, @DateTime, @Comment)", sqlCon)
+            SQLcmd.Parameters.AddWithValue("Offerreply", value.Offerreply)
+            SQLcmd.Parameters.AddWithValue("Price", value.Price)
+            SQLcmd.Parameters.AddWithValue("DateTime", value.DateTime)
+            SQLcmd.Parameters.AddWithValue("Comment", value.Comment)
+            Try
+                Return SQLcmd.ExecuteScalar
+            Catch ex As Exception
+                Return "Error " & ex.Message
+            End Try
+        End Using
     End Function
 End Class
