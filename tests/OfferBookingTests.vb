@@ -23,8 +23,7 @@ Public Class OfferBookingTests
     <Fact>
     Public Sub OfferReplyWithFieldLeftOutIsRefused()
         Dim answer = Site.Send("POST", "Offerreply", New With {.Offerreply = "Yes", .Price = "450"}, Site.Login())
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.StartsWith("Error ", JToken.Parse(answer.Body).ToString())
+        Assert.StartsWith("Error ", Site.Refusal(answer))
     End Sub
 
     <Fact>

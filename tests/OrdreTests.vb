@@ -65,14 +65,12 @@ Public Class OrdreTests
         Dim number = Site.NewNumber()
         Site.Sql("INSERT INTO DAT_service_ordre (CustomerOrderNumber) VALUES (@p0)", number)
         Dim answer = Site.Send("POST", "ordre", Order(number), partner)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.Equal("is created", JToken.Parse(answer.Body).ToString())
+        Assert.Equal("is created", Site.Refusal(answer))
 
         Dim incomplete = JObject.FromObject(Order(Site.NewNumber()))
         incomplete("Request")("GeneralInfo").Parent.Remove()
         answer = Site.Send("POST", "ordre", incomplete, partner)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.StartsWith("Error ", JToken.Parse(answer.Body).ToString())
+        Assert.StartsWith("Error ", Site.Refusal(answer))
     End Sub
 
     <Fact>

@@ -48,6 +48,12 @@ Public Module Site
         Return New Dictionary(Of String, String) From {{"UserName", name}, {"Token", reply("Token").ToString()}}
     End Function
 
+    ' Asserts that the site answered 400, and gives the text it answered with.
+    Public Function Refusal(answer As (Status As HttpStatusCode, Body As String)) As String
+        Xunit.Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
+        Return JToken.Parse(answer.Body).ToString()
+    End Function
+
     ' The JSON that an action sends as a string, as api/status and api/Booking do.
     Public Function Inner(body As String) As JToken
         Return JToken.Parse(JToken.Parse(body).ToString())

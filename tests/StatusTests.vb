@@ -71,13 +71,11 @@ Public Class StatusTests
     Public Sub StatusUpdateRefusesUnknownOrderAndMissingField()
         Dim partner = Site.Login()
         Dim answer = Site.Send("PUT", "status/1", Update(), partner)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.Equal("order not found", JToken.Parse(answer.Body).ToString())
+        Assert.Equal("order not found", Site.Refusal(answer))
 
         Dim id = Site.NewNumber()
         Site.Sql("INSERT INTO ExternData (Ordrenummer, Vendernr, EdiHentet) VALUES (@p0, 'Extern', 'true')", id)
         answer = Site.Send("PUT", "status/" & id, Update(New With {.StatusNo = "20", .StatusDescription = "Repaired", .YourOrderNo = "Y1"}), partner)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.StartsWith("Error ", JToken.Parse(answer.Body).ToString())
+        Assert.StartsWith("Error ", Site.Refusal(answer))
     End Sub
 End Class

@@ -13,8 +13,7 @@ Public Class TokenTests
         Assert.Equal(1L, Site.Sql("SELECT COUNT(*) FROM DAT_Service_Token WHERE UserName = 'anna' AND Token = @p0", reply("Token").ToString()))
 
         Dim wrong = Site.Send("POST", "Token", New With {.Request = New With {.UserName = "anna", .Password = "wrong"}})
-        Assert.Equal(HttpStatusCode.BadRequest, wrong.Status)
-        Assert.Equal("Username or Password wrong", JToken.Parse(wrong.Body).ToString())
+        Assert.Equal("Username or Password wrong", Site.Refusal(wrong))
     End Sub
 
     <Fact>
@@ -22,12 +21,10 @@ Public Class TokenTests
         Dim partner = Site.Login()
         Dim wrong As New Dictionary(Of String, String) From {{"UserName", partner("UserName")}, {"Token", "not-a-token"}}
         Dim answer = Site.Send("GET", "ordre", headers:=wrong)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.Equal("Error Token", JToken.Parse(answer.Body).ToString())
+        Assert.Equal("Error Token", Site.Refusal(answer))
 
         Site.Sql("UPDATE DAT_Service_Token SET Expexpires = @p0 WHERE Token = @p1", Today.AddDays(-1), partner("Token"))
         answer = Site.Send("GET", "status/1", headers:=partner)
-        Assert.Equal(HttpStatusCode.BadRequest, answer.Status)
-        Assert.Equal("Token Expires", JToken.Parse(answer.Body).ToString())
+        Assert.Equal("Token Expires", Site.Refusal(answer))
     End Sub
 End Class
