@@ -83,9 +83,8 @@ Public Class DATservice
                         statusreply.ParcelNo = dsd.Tables(0).Rows(0).Item("PakkenrUd").ToString
                         statusreply.NewIMEI = dsd.Tables(0).Rows(0).Item("ImeiUd").ToString
                         betalesaf = dsd.Tables(0).Rows(0).Item("Betalesaf").ToString
-                        ' CDec throws InvalidCastException when Totalpris is NULL, even when no
-                        ' offer will be shown.
-                        Totalpris = CDec(dsd.Tables(0).Rows(0).Item("Totalpris"))
+                        ' A Totalpris that is NULL counts as 0.
+                        Totalpris = If(IsDBNull(dsd.Tables(0).Rows(0).Item("Totalpris")), 0D, CDec(dsd.Tables(0).Rows(0).Item("Totalpris")))
 
                     End If
 
@@ -221,11 +220,11 @@ Public Class DATservice
                     SQLcmd1.Parameters.AddWithValue("ordrenummer", item.Item("ordrenummer").ToString)
                     SQdDa1 = New SqlDataAdapter(SQLcmd1)
                     SQdDa1.Fill(ds1, "tbl_repairOrder")
+                    ' An ExternData order without its tbl_repairOrder row is left unfetched until
+                    ' the row is there.
+                    If ds1.Tables(0).Rows.Count = 0 Then Continue For
 
                     header.DebitorNumber = "D37843"
-                    ' Rows(0) assumes the ExternData order has a tbl_repairOrder row. If it is
-                    ' missing, IndexOutOfRangeException ends the whole call and the orders
-                    ' collected so far are not returned.
                     If ds1.Tables(0).Rows(0).Item("aftalenr").ToString = "lorvaNo" Then
                         header.ProjectName = "lorvaNo"
                     Else
@@ -237,7 +236,7 @@ Public Class DATservice
                     ' "Screen" & vbCrLf.
                     orderinfo.DefectDescription = CleanInput(ds1.Tables(0).Rows(0).Item("Fejlbeskrivelse").ToString) & vbCrLf & CleanInput(item.Item("Remark").ToString)
                     orderinfo.OrderDate = item.Item("dato")
-                    orderinfo.POP = ds1.Tables(0).Rows(0).Item("Salgsdato")
+                    orderinfo.POP = If(IsDBNull(ds1.Tables(0).Rows(0).Item("Salgsdato")), Nothing, ds1.Tables(0).Rows(0).Item("Salgsdato"))
 
                     prodinfo.ImeiNumber = ds1.Tables(0).Rows(0).Item("ImeiInd").ToString
                     prodinfo.LockCode = ds1.Tables(0).Rows(0).Item("laasekode").ToString
@@ -273,9 +272,8 @@ Public Class DATservice
                     Ownerinfo.EmailAddress = ds1.Tables(0).Rows(0).Item("EjerEmail").ToString
                     Ownerinfo.Name = ds1.Tables(0).Rows(0).Item("EjerNavn").ToString
                     Ownerinfo.PostalCode = ds1.Tables(0).Rows(0).Item("EjerPost").ToString
-                    ' DBNull turns into "" here, and CDate("") throws InvalidCastException, so an
-                    ' order without Salgsdato aborts the call.
-                    Ownerinfo.PurchaseDate = CDate(ds1.Tables(0).Rows(0).Item("Salgsdato").ToString)
+                    ' An order without Salgsdato has no purchase date.
+                    Ownerinfo.PurchaseDate = orderinfo.POP
                     Ownerinfo.TelephoneNr = ds1.Tables(0).Rows(0).Item("EjerMobil").ToString
 
                     ' Only BetalingsForm "G" counts as warranty. Every other value, empty
@@ -372,22 +370,22 @@ Public Class DATservice
                     SQLcmd1.Parameters.AddWithValue("CustomerOrderNumber", item.Item("Ordrenummer").ToString)
                     SQdDa1 = New SqlDataAdapter(SQLcmd1)
                     SQdDa1.Fill(ds1, "LorvaNo_Serivceorder")
-
+                    If ds1.Tables(0).Rows.Count = 0 Then Continue For
 
                     header.DebitorNumber = "D40505"
                     header.ProjectName = "lorvaNo"
                     orderinfo.CustomerOrderNumber = item.Item("ButikOrdreNummer").ToString
                     orderinfo.DefectDescription = CleanInput(ds1.Tables(0).Rows(0).Item("CustFaultDescription").ToString)
                     orderinfo.OrderDate = ds1.Tables(0).Rows(0).Item("OrderDate")
-                    orderinfo.POP = ds1.Tables(0).Rows(0).Item("PurchaseDate")
+                    orderinfo.POP = If(IsDBNull(ds1.Tables(0).Rows(0).Item("PurchaseDate")), Nothing, ds1.Tables(0).Rows(0).Item("PurchaseDate"))
 
                     prodinfo.ImeiNumber = ds1.Tables(0).Rows(0).Item("ImeiNumber").ToString
                     prodinfo.LockCode = ds1.Tables(0).Rows(0).Item("LOCK_CODE").ToString
-                    prodinfo.Manufacturer = ds1.Tables(0).Rows(0).Item("ObjectName").ToString
-                    prodinfo.ModelCode = ds1.Tables(0).Rows(0).Item("BrandName").ToString
+                    prodinfo.Manufacturer = ds1.Tables(0).Rows(0).Item("BrandName").ToString
+                    prodinfo.ModelCode = ds1.Tables(0).Rows(0).Item("ModelCode").ToString
 
 
-                    prodinfo.ObjectName = ds1.Tables(0).Rows(0).Item("ModelCode").ToString
+                    prodinfo.ObjectName = ds1.Tables(0).Rows(0).Item("ObjectName").ToString
 
                     prodinfo.SerialNumber = ds1.Tables(0).Rows(0).Item("SerialNumber").ToString
                     ' Insurance is filled only for OrderType "Insurance", with a fixed insurer
@@ -406,9 +404,8 @@ Public Class DATservice
                     Ownerinfo.EmailAddress = ds1.Tables(0).Rows(0).Item("EmailAddress").ToString
                     Ownerinfo.Name = ds1.Tables(0).Rows(0).Item("Name").ToString
                     Ownerinfo.PostalCode = ds1.Tables(0).Rows(0).Item("PostalCode").ToString
-                    ' As in the first source, an empty PurchaseDate makes CDate throw and aborts
-                    ' the whole call.
-                    Ownerinfo.PurchaseDate = CDate(ds1.Tables(0).Rows(0).Item("PurchaseDate").ToString)
+                    ' As in the first source, an order without PurchaseDate has no purchase date.
+                    Ownerinfo.PurchaseDate = orderinfo.POP
                     Ownerinfo.TelephoneNr = ds1.Tables(0).Rows(0).Item("MobilePhoneNr").ToString
 
                     ' Only the exact OrderType text "Repair Within Warranty" counts as warranty.
@@ -418,7 +415,7 @@ Public Class DATservice
                         Ownerinfo.Warranty = "False"
                     End If
                     ' Shop details come from CUSTTABLE through the "C5" connection string, keyed
-                    ' by FromScCode. With no matching row, Rows(0) throws and the call aborts.
+                    ' by FromScCode. With no matching row the order is left unfetched.
                     Using sqlCon4 = New SqlConnection(ConfigurationManager.ConnectionStrings("C5").ConnectionString)
                         Dim DSC5 As New DataSet
                         Dim SQLcmdC5 As SqlCommand
@@ -429,6 +426,7 @@ Public Class DATservice
                         SQLcmdC5.Parameters.AddWithValue("OSSNUMBER", ds1.Tables(0).Rows(0).Item("FromScCode").ToString)
                         SQdDaC5 = New SqlDataAdapter(SQLcmdC5)
                         SQdDaC5.Fill(DSC5, "CUSTTABLE")
+                        If DSC5.Tables(0).Rows.Count = 0 Then Continue For
                         shopinfo.Address = DSC5.Tables(0).Rows(0).Item("ADDRESS1").ToString
                         shopinfo.City = DSC5.Tables(0).Rows(0).Item("ZIPCITY").ToString
                         shopinfo.EmailAddress = DSC5.Tables(0).Rows(0).Item("EMAIL").ToString

@@ -36,7 +36,9 @@ Public Class StatusTests
     <Fact>
     Public Sub StatusLookupShowsOfferOnlyAfterStatusTenAndUnknownIsEmpty()
         Dim partner = Site.Login()
-        Dim reply = Site.Inner(Site.Send("GET", "status/" & SeedOrder(5), headers:=partner).Body)
+        Dim id = SeedOrder(5)
+        Site.Sql("UPDATE tbl_repairOrder SET Totalpris = NULL WHERE Ordrenummer = @p0", "R" & id)
+        Dim reply = Site.Inner(Site.Send("GET", "status/" & id, headers:=partner).Body)
         Assert.Equal(2, reply("Status").Count())
         Assert.Equal(JTokenType.Null, reply("Offer")("OfferDescription").Type)
         Assert.Empty(reply("Offer")("ImageLink"))
