@@ -269,10 +269,10 @@ Public Class Freight
             conData.Open()
             Dim sqlUpdate As New SqlCommand("INSERT INTO PakkeNummer (Sendt_til,Sendt_fra,Brugt,Dato,SCID,pakkenr,Akut_type,Sendt_til_adresse,Sendt_til_by,sendt_fra_adresse,Sendt_fra_by,Postdk_nummer,Post_type,SMS,SMSnr,Sendt_til_post,Sendt_til_land,Sendt_fra_post,Sendt_fra_land,Afding, tek, Email,AkutOrdrenr) VALUES (@Sendt_til,@Sendt_fra,@Brugt,@Dato,@SCID,@pakkenr,@Akut_type,@Sendt_til_adresse,@Sendt_til_by,@sendt_fra_adresse,@Sendt_fra_by,@Postdk_nummer,@Post_type,@SMS ,@SMSnr,@Sendt_til_post ,@Sendt_til_land,@Sendt_fra_post,@Sendt_fra_land,@Afding, @tek, @Email,@AkutOrdrenr)", conData)
             ' Unlike GLS, values go in unchanged here, so empty strings are stored as "" rather
-            ' than NULL.
-            sqlUpdate.Parameters.AddWithValue("@Afding", value.Afdeling)
-            sqlUpdate.Parameters.AddWithValue("@tek", value.Tekniker)
-            sqlUpdate.Parameters.AddWithValue("@Email", value.ModtagerEmail)
+            ' than NULL. A department, technician or email left out is stored as NULL.
+            sqlUpdate.Parameters.AddWithValue("@Afding", If(value.Afdeling, DBNull.Value))
+            sqlUpdate.Parameters.AddWithValue("@tek", If(value.Tekniker, DBNull.Value))
+            sqlUpdate.Parameters.AddWithValue("@Email", If(value.ModtagerEmail, DBNull.Value))
             sqlUpdate.Parameters.AddWithValue("@brugt", "True")
             sqlUpdate.Parameters.AddWithValue("@sendt_fra ", value.Afsender)
             sqlUpdate.Parameters.AddWithValue("@sendt_fra_adresse", value.AfsenderStreet)
@@ -435,7 +435,10 @@ Public Class Freight
             sqlConnection.Open()
             command.Connection = sqlConnection
 
-            command.CommandText = "Select SSCC FROM SSCC_nr "
+            ' With no WHERE clause, every row in SSCC_nr is incremented. The increment and the
+            ' read of the value before it are one statement, so two bookings at once never get
+            ' the same value.
+            command.CommandText = "Update SSCC_nr SET SSCC = SSCC + 1 OUTPUT Inserted.SSCC - 1"
 
             adapter.SelectCommand = command
             adapter.Fill(dataset, "SSCC")
@@ -443,14 +446,10 @@ Public Class Freight
             ' Reads the first row only. An empty table throws here and ends in the Catch.
             SSCC_nrr = dataset.Tables("SSCC").Rows(0)(0).ToString()
 
-            ' With no WHERE clause, every row in SSCC_nr is incremented. The read above and this
-            ' update are separate statements.
-            command.CommandText = "Update SSCC_nr SET SSCC = SSCC + 1 "
-            command.ExecuteNonQuery()
-
 
             sqlConnection.Close()
         Catch ex As Exception
+            sqlConnection.Close()
             MsgBox(ex.Message)
             SSCC_nrr = ""
             Nr = ""

@@ -49,9 +49,10 @@ Namespace Global.System.Data.SqlClient
         End Sub
 
         Friend Function ToSqlite() As SqliteCommand
-            ' SQL Server's "OUTPUT Inserted.col" is SQLite's "RETURNING col" at the statement's end.
+            ' SQL Server's "OUTPUT Inserted.col" (or "Inserted.col - 1") is SQLite's "RETURNING col"
+            ' at the statement's end.
             Dim sql = CommandText
-            Dim output = Regex.Match(sql, "\bOUTPUT\s+Inserted\.(\w+)", RegexOptions.IgnoreCase)
+            Dim output = Regex.Match(sql, "\bOUTPUT\s+Inserted\.(\w+(\s*[-+]\s*\d+)?)", RegexOptions.IgnoreCase)
             If output.Success Then sql = sql.Remove(output.Index, output.Length) & " RETURNING " & output.Groups(1).Value
             Dim cmd As New SqliteCommand(sql, Connection.Inner)
             For Each p In Parameters.Values
@@ -62,16 +63,27 @@ Namespace Global.System.Data.SqlClient
             Return cmd
         End Function
 
-        Public Function ExecuteScalar() As Object
+        ' A statement that writes and gives rows back runs in a transaction of its own that holds the
+        ' write lock from its start: left to commit by itself, it may find the database busy after
+        ' its rows were read, and Mono.Data.Sqlite would then run it again.
+        Friend Function Run(Of T)(work As Func(Of SqliteCommand, T)) As T
             Using cmd = ToSqlite()
-                Return cmd.ExecuteScalar()
+                If Not cmd.CommandText.Contains(" RETURNING ") Then Return work(cmd)
+                Using transaction = Connection.Inner.BeginTransaction(False)
+                    cmd.Transaction = transaction
+                    Dim result = work(cmd)
+                    transaction.Commit()
+                    Return result
+                End Using
             End Using
         End Function
 
+        Public Function ExecuteScalar() As Object
+            Return Run(Function(cmd) cmd.ExecuteScalar())
+        End Function
+
         Public Function ExecuteNonQuery() As Integer
-            Using cmd = ToSqlite()
-                Return cmd.ExecuteNonQuery()
-            End Using
+            Return Run(Function(cmd) cmd.ExecuteNonQuery())
         End Function
     End Class
 
@@ -86,15 +98,11 @@ Namespace Global.System.Data.SqlClient
         End Sub
 
         Public Function Fill(dataSet As DataSet, srcTable As String) As Integer
-            Using cmd = SelectCommand.ToSqlite(), adapter As New SqliteDataAdapter(cmd)
-                Return adapter.Fill(dataSet, srcTable)
-            End Using
+            Return SelectCommand.Run(Function(cmd) New SqliteDataAdapter(cmd).Fill(dataSet, srcTable))
         End Function
 
         Public Function Fill(dataTable As DataTable) As Integer
-            Using cmd = SelectCommand.ToSqlite(), adapter As New SqliteDataAdapter(cmd)
-                Return adapter.Fill(dataTable)
-            End Using
+            Return SelectCommand.Run(Function(cmd) New SqliteDataAdapter(cmd).Fill(dataTable))
         End Function
     End Class
 End Namespace

@@ -1,5 +1,7 @@
 Imports System.Net
 Imports System.Text
+Imports System.Threading
+Imports Mono.Data.Sqlite
 Imports Newtonsoft.Json.Linq
 Imports Xunit
 
@@ -55,9 +57,28 @@ Public Class FreightTests
     <Fact>
     Public Sub PostNordReturnPickUpGivesNumberWithoutLabel()
         Dim partner = Site.Login()
-        Dim reply = JObject.Parse(Site.Send("POST", "Freight", Booking("POSTNORD", "Return Pick Up"), partner).Body)
+        Dim request = JObject.FromObject(Booking("POSTNORD", "Return Pick Up"))
+        request.Remove("Tekniker")
+        request.Remove("Afdeling")
+        request.Remove("ModtagerEmail")
+        Dim reply = JObject.Parse(Site.Send("POST", "Freight", request, partner).Body)
         Assert.Equal(JTokenType.Null, reply("label").Type)
-        Assert.Equal("Return Pick Up", Site.Sql("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @p0", reply("pnnr").ToString()))
+        Assert.Equal("Return Pick Up|ZMS", Site.Sql("SELECT Post_type || '|' || SMS FROM PakkeNummer WHERE pakkenr = @p0 AND tek IS NULL AND Afding IS NULL AND Email IS NULL", reply("pnnr").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub PostNordBookingsMadeAtOnceGetNumbersOfTheirOwn()
+        Dim partner = Site.Login()
+        Dim requests = {Booking("POSTNORD", "Return Pick Up"), Booking("POSTNORD", "Return Pick Up")}
+        Dim answers As Task(Of String)()
+        ' While the test holds the database's write lock, both bookings get as far as their first write.
+        Using con As New SqliteConnection(Site.Database), hold As New SqliteCommand("BEGIN IMMEDIATE", con)
+            con.Open()
+            hold.ExecuteNonQuery()
+            answers = requests.Select(Function(r) Task.Run(Function() Site.Send("POST", "Freight", r, partner).Body)).ToArray()
+            Thread.Sleep(2000)
+        End Using
+        Assert.Equal(2, answers.Select(Function(a) JObject.Parse(a.Result)("pnnr").ToString()).Distinct().Count())
     End Sub
 
     <Fact>
