@@ -66,6 +66,8 @@ Namespace Controllers
 
                     End If
 
+                Else
+                    Return Me.Request.CreateResponse(Of String)(Net.HttpStatusCode.BadRequest, "unknown fragtfirma")
                 End If
 
                 Return Me.Request.CreateResponse(Of nordebex.objects.FragtClass.PN)(Net.HttpStatusCode.Accepted, replay)
