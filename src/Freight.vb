@@ -261,8 +261,7 @@ Public Class Freight
         SCID = value.kundenr
 
         ' Each call uses up one counter value, even if the insert or rendering below fails later.
-        Dim PN1 As String = DanSSCCnr()
-        PN = PN1
+        PN = DanSSCCnr()
 
         Using conData As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             ' Opret pakkenummeret i databasen
@@ -297,8 +296,8 @@ Public Class Freight
             End If
 
 
-            sqlUpdate.Parameters.AddWithValue("@postdk_nummer", PN1)
-            sqlUpdate.Parameters.AddWithValue("@pakkenr", PN1)
+            sqlUpdate.Parameters.AddWithValue("@postdk_nummer", PN)
+            sqlUpdate.Parameters.AddWithValue("@pakkenr", PN)
             sqlUpdate.Parameters.AddWithValue("@post_type", value.erhverv)
             sqlUpdate.Parameters.AddWithValue("@Akut_type", value.akuttype)
 
@@ -469,50 +468,30 @@ Public Class Freight
     ''' </summary>
     Public Function SSCC_CheckCiffer(Pakkenr As String) As String
         ' The weights run 3,1,3,1,... starting from the first character, so the 17 positions use 3
-        ' at even indexes and 1 at odd ones. The partial values are strings and are added back as
-        ' numbers through implicit conversion.
-        Dim check1 = CStr(CInt(Pakkenr.Substring(0, 1)) * 3)
-        Dim check2 As Integer
-        check2 += check1
-        Dim sum1 = CStr(CInt(Pakkenr.Substring(1, 1)) * 1)
-        check2 += sum1
-        Dim sum2 = CStr(CInt(Pakkenr.Substring(2, 1)) * 3)
-        check2 += sum2
-        Dim sum3 = CStr(CInt(Pakkenr.Substring(3, 1)) * 1)
-        check2 += sum3
-        Dim sum4 = CStr(CInt(Pakkenr.Substring(4, 1)) * 3)
-        check2 += sum4
-        Dim sum5 = CStr(CInt(Pakkenr.Substring(5, 1)) * 1)
-        check2 += sum5
-        Dim sum6 = CStr(CInt(Pakkenr.Substring(6, 1)) * 3)
-        check2 += sum6
-        Dim sum7 = CStr(CInt(Pakkenr.Substring(7, 1)) * 1)
-        check2 += sum7
-        Dim sum8 = CStr(CInt(Pakkenr.Substring(8, 1)) * 3)
-        check2 += sum8
-        Dim sum9 = CStr(CInt(Pakkenr.Substring(9, 1)) * 1)
-        check2 += sum9
-        Dim sum10 = CStr(CInt(Pakkenr.Substring(10, 1)) * 3)
-        check2 += sum10
-        Dim sum11 = CStr(CInt(Pakkenr.Substring(11, 1)) * 1)
-        check2 += sum11
-        Dim sum12 = CStr(CInt(Pakkenr.Substring(12, 1)) * 3)
-        check2 += sum12
-        Dim sum13 = CStr(CInt(Pakkenr.Substring(13, 1)) * 1)
-        check2 += sum13
-        Dim sum14 = CStr(CInt(Pakkenr.Substring(14, 1)) * 3)
-        check2 += sum14
-        Dim sum15 = CStr(CInt(Pakkenr.Substring(15, 1)) * 1)
-        check2 += sum15
-        Dim sum16 = CStr(CInt(Pakkenr.Substring(16, 1)) * 3)
-        check2 += sum16
+        ' at even indexes and 1 at odd ones.
+        Dim weightedSum As Integer
+        weightedSum += CInt(Pakkenr.Substring(0, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(1, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(2, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(3, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(4, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(5, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(6, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(7, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(8, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(9, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(10, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(11, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(12, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(13, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(14, 1)) * 3
+        weightedSum += CInt(Pakkenr.Substring(15, 1)) * 1
+        weightedSum += CInt(Pakkenr.Substring(16, 1)) * 3
 
         ' The result is the distance up to the next multiple of ten, always 0 to 9. For example,
         ' "12345678901234567" gives 123 + 32 = 155, so the check digit is 160 - 155 = 5. A sum of
-        ' 150 gives 0.
-        Dim noejnumm As Integer = CInt(Math.Ceiling(check2 / 10)) * 10 - check2
-        ' The Integer is returned as a String through implicit conversion.
-        Return noejnumm
+        ' 150 gives 0. The Integer is returned as a String through implicit conversion.
+        Return CInt(Math.Ceiling(weightedSum / 10)) * 10 - weightedSum
     End Function
 
     ''' <summary>
