@@ -33,7 +33,7 @@ Public Class DATservice
             SqlCmd1 = New SqlCommand("SELECT * from tbl_oss_upload_ftp  where Kundeordrenr=@ID and OSSKundenr='OSS0097' and (Ordrenummer IS NOT NULL) ", sqlCon)
             SqlCmd1.Parameters.AddWithValue("ID", id.ToString)
             SqlDa = New SqlDataAdapter(SqlCmd1)
-            SqlDa.Fill(ds, "DAT_service_ordre")
+            SqlDa.Fill(ds, "tbl_oss_upload_ftp")
 
             If ds.Tables(0).Rows.Count > 0 Then
                 Using sqlc As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)

@@ -23,10 +23,10 @@ Public Class TokenHent
             cmd.Parameters.AddWithValue("Password", Password)
             da = New SqlDataAdapter(cmd)
 
-            da.Fill(ds, "DAT_service_ordre")
+            da.Fill(ds, "DAT_Service_UserName")
             If ds.Tables(0).Rows.Count = 1 Then
                 replay.Token = Guid.NewGuid.ToString
-                replay.Expexpires = Format(DateAdd(DateInterval.Day, 2, Today()), "yyyy-MM-dd HH:mm:ss")
+                replay.Expexpires = DateAdd(DateInterval.Day, 2, Today())
 
                 Using conInsert As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
                     conInsert.Open()
@@ -64,9 +64,7 @@ Public Class TokenHent
 
                 da.Fill(ds, "DAT_Service_Token")
                 If ds.Tables(0).Rows.Count = 1 Then
-                    Dim date1 As Date
-                    date1 = Format(DateAdd(DateInterval.Day, 0, Today()), "yyyy-MM-dd HH:mm:ss")
-                    If ds.Tables(0).Rows(0).Item("Expexpires") < date1 Then
+                    If ds.Tables(0).Rows(0).Item("Expexpires") < Today() Then
                         Return "Token Expires"
                     Else
                         Return "OK"
