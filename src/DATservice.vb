@@ -20,7 +20,7 @@ Public Class DATservice
         Dim reply As New nordebex.objects.Status.Request
         Dim statusreply As New nordebex.objects.Status.Statusinfo
         Dim offerreply As New nordebex.objects.Status.Offer
-        Dim statusinfor As New List(Of nordebex.objects.Status.StatusEntry)
+        Dim statusentries As New List(Of nordebex.objects.Status.StatusEntry)
         Dim usedparts As New List(Of nordebex.objects.Status.Usedpart)
         Dim Offericon As Integer = 0
 
@@ -62,7 +62,7 @@ Public Class DATservice
                         items.YourOrderNo = id.ToString
 
 
-                        statusinfor.Add(items)
+                        statusentries.Add(items)
                     Next
                 End Using
 
@@ -156,7 +156,7 @@ Public Class DATservice
                 reply.Statusinfo = statusreply
                 reply.Offer = offerreply
                 reply.UsedParts = usedparts
-                reply.Status = statusinfor
+                reply.Status = statusentries
                 Return JsonConvert.SerializeObject(reply)
             Else
                 ' No upload row with this customer order number and a filled Ordrenummer gives an
@@ -173,8 +173,6 @@ Public Class DATservice
     Public Function GetOrder() As List(Of nordebex.objects.ordreopret.Request)
 
         Dim list As New List(Of nordebex.objects.ordreopret.Request)
-
-        Dim count As Integer = 0
 
         Using sqlCon = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
 
@@ -213,13 +211,13 @@ Public Class DATservice
                 Using sqlCon1 = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
                     Dim ds1 As New DataSet
                     Dim SQLcmd1 As SqlCommand
-                    Dim SQdDa1 As SqlDataAdapter
+                    Dim SQLDa1 As SqlDataAdapter
                     sqlCon1.Open()
                     ds1.Reset()
                     SQLcmd1 = New SqlCommand("select * from tbl_repairOrder where  ordrenummer =@ordrenummer", sqlCon1)
                     SQLcmd1.Parameters.AddWithValue("ordrenummer", item.Item("ordrenummer").ToString)
-                    SQdDa1 = New SqlDataAdapter(SQLcmd1)
-                    SQdDa1.Fill(ds1, "tbl_repairOrder")
+                    SQLDa1 = New SqlDataAdapter(SQLcmd1)
+                    SQLDa1.Fill(ds1, "tbl_repairOrder")
                     ' An ExternData order without its tbl_repairOrder row is left unfetched until
                     ' the row is there.
                     If ds1.Tables(0).Rows.Count = 0 Then Continue For
@@ -249,9 +247,9 @@ Public Class DATservice
                     prodinfo.SerialNumber = ds1.Tables(0).Rows(0).Item("SerialnrInd").ToString
                     ' Split on "," does not trim, so "Charger, Case" gives "Charger" and " Case".
                     ' An empty Tilbehør still gives one Accessory with an empty Type.
-                    For Each tilbahor In item.item("Tilbehør").split(",")
+                    For Each tilbehor In item.item("Tilbehør").split(",")
                         Dim tilbehoritem As New nordebex.objects.ordreopret.Accessory
-                        tilbehoritem.Type = tilbahor
+                        tilbehoritem.Type = tilbehor
                         accItems.Add(tilbehoritem)
                     Next
 
@@ -301,7 +299,6 @@ Public Class DATservice
                     shipinfo.Name = ds1.Tables(0).Rows(0).Item("Levertil").ToString
                     shipinfo.PostalCode = ds1.Tables(0).Rows(0).Item("LeverTilPost").ToString
                     shipinfo.TelephoneNr = ""
-                    count = count + 1
                 End Using
                 Dim request As New nordebex.objects.ordreopret.Request With {
                         .ShopInfo = shopinfo,
@@ -360,7 +357,7 @@ Public Class DATservice
                 Using sqlCon1 = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
                     Dim ds1 As New DataSet
                     Dim SQLcmd1 As SqlCommand
-                    Dim SQdDa1 As SqlDataAdapter
+                    Dim SQLDa1 As SqlDataAdapter
                     sqlCon1.Open()
                     ds1.Reset()
                     SQLcmd1 = New SqlCommand("select * from LorvaNo_Serivceorder where  CustomerOrderNumber =@CustomerOrderNumber", sqlCon1)
@@ -368,8 +365,8 @@ Public Class DATservice
                     ' LorvaNo_Serivceorder. The order number sent on to the partner is
                     ' ButikOrdreNummer, not this value.
                     SQLcmd1.Parameters.AddWithValue("CustomerOrderNumber", item.Item("Ordrenummer").ToString)
-                    SQdDa1 = New SqlDataAdapter(SQLcmd1)
-                    SQdDa1.Fill(ds1, "LorvaNo_Serivceorder")
+                    SQLDa1 = New SqlDataAdapter(SQLcmd1)
+                    SQLDa1.Fill(ds1, "LorvaNo_Serivceorder")
                     If ds1.Tables(0).Rows.Count = 0 Then Continue For
 
                     header.DebitorNumber = "D40505"
@@ -419,13 +416,13 @@ Public Class DATservice
                     Using sqlCon4 = New SqlConnection(ConfigurationManager.ConnectionStrings("C5").ConnectionString)
                         Dim DSC5 As New DataSet
                         Dim SQLcmdC5 As SqlCommand
-                        Dim SQdDaC5 As SqlDataAdapter
+                        Dim SQLDaC5 As SqlDataAdapter
                         sqlCon4.Open()
                         DSC5.Reset()
                         SQLcmdC5 = New SqlCommand("select * from CUSTTABLE where  OSSNUMBER = @OSSNUMBER", sqlCon4)
                         SQLcmdC5.Parameters.AddWithValue("OSSNUMBER", ds1.Tables(0).Rows(0).Item("FromScCode").ToString)
-                        SQdDaC5 = New SqlDataAdapter(SQLcmdC5)
-                        SQdDaC5.Fill(DSC5, "CUSTTABLE")
+                        SQLDaC5 = New SqlDataAdapter(SQLcmdC5)
+                        SQLDaC5.Fill(DSC5, "CUSTTABLE")
                         If DSC5.Tables(0).Rows.Count = 0 Then Continue For
                         shopinfo.Address = DSC5.Tables(0).Rows(0).Item("ADDRESS1").ToString
                         shopinfo.City = DSC5.Tables(0).Rows(0).Item("ZIPCITY").ToString
@@ -447,7 +444,6 @@ Public Class DATservice
                             .ProdInfo = prodinfo
                         }
                     list.Add(request)
-                    count = count + 1
                 End Using
 
                 Using sqlCon1 = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
@@ -551,8 +547,8 @@ Public Class DATservice
                 ' Types are joined with "-" and the trailing one is cut off: ["Charger","Case"]
                 ' gives "Charger-Case", and an empty list gives "". A Nothing Accessories list
                 ' throws outside the Try below.
-                For Each itit In json.Request.ProdInfo.Accessories
-                    tilbehor &= itit.Type & "-"
+                For Each accessory In json.Request.ProdInfo.Accessories
+                    tilbehor &= accessory.Type & "-"
                 Next
                 If tilbehor.Length > 0 Then
                     tilbehor = tilbehor.Substring(0, tilbehor.Length - 1)
@@ -616,13 +612,13 @@ Public Class DATservice
                     SQLcmd.Parameters.AddWithValue("OfferDescription", json.Request.Offer.OfferDescription)
                     SQLcmd.Parameters.AddWithValue("Ordrenummer", id)
                     SQLcmd.Parameters.AddWithValue("DatOrdrenummer", item.YourOrderNo)
-                    Dim imagelinknumber As String = ""
+                    Dim imagelinks As String = ""
                     ' Links are joined with two spaces and the trailing two spaces are kept:
                     ' ["a","b"] gives "a  b  ".
-                    For Each itima As String In json.Request.Offer.ImageLink
-                        imagelinknumber = imagelinknumber & itima & "  "
+                    For Each imagelink As String In json.Request.Offer.ImageLink
+                        imagelinks = imagelinks & imagelink & "  "
                     Next
-                    SQLcmd.Parameters.AddWithValue("ImageLink", imagelinknumber)
+                    SQLcmd.Parameters.AddWithValue("ImageLink", imagelinks)
                     Dim insertedid As String
                     Try
                         insertedid = SQLcmd.ExecuteScalar
@@ -632,17 +628,17 @@ Public Class DATservice
                         ' of "OK".
                         Return "Error " & ex.Message
                     End Try
-                    For Each ti In json.Request.UsedParts
+                    For Each part In json.Request.UsedParts
 
                         Dim SQLcmd1 = New SqlCommand("INSERT INTO DAT_service_Status_parts ( Statusid, partNo, partDescription, partQty, Warranty) OUTPUT Inserted.Statusid VALUES (@Statusid, @partNo, @partDescription, @partQty, @Warranty)", sqlCon)
                         ' insertedid starts as the new status id. After the first part insert it
                         ' is overwritten by OUTPUT Inserted.Statusid, which is that same status
                         ' id, so every part of this entry still links to the same status row.
                         SQLcmd1.Parameters.AddWithValue("Statusid", insertedid)
-                        SQLcmd1.Parameters.AddWithValue("partNo", ti.partNo)
-                        SQLcmd1.Parameters.AddWithValue("partDescription", ti.partDescription)
-                        SQLcmd1.Parameters.AddWithValue("partQty", ti.partQty)
-                        SQLcmd1.Parameters.AddWithValue("Warranty", ti.Warranty)
+                        SQLcmd1.Parameters.AddWithValue("partNo", part.partNo)
+                        SQLcmd1.Parameters.AddWithValue("partDescription", part.partDescription)
+                        SQLcmd1.Parameters.AddWithValue("partQty", part.partQty)
+                        SQLcmd1.Parameters.AddWithValue("Warranty", part.Warranty)
 
                         Try
                             insertedid = SQLcmd1.ExecuteScalar
@@ -681,7 +677,7 @@ Public Class DATservice
         Catch e As Exception
             ' A Nothing input makes Regex.Replace throw ArgumentNullException, so it ends here as
             ' well.
-            Return [String].Empty
+            Return String.Empty
         End Try
     End Function
 
@@ -689,23 +685,22 @@ Public Class DATservice
     ''' Reads the stored offer replies back, oldest first.
     ''' </summary>
     Public Function nordebexOfferreply() As List(Of nordebex.objects.Status.Offerreply)
-        Dim el As New List(Of nordebex.objects.Status.Offerreply)
+        Dim replies As New List(Of nordebex.objects.Status.Offerreply)
         Using sqlCon = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             Dim ds As New DataSet
             sqlCon.Open()
             Dim sqlDa As New SqlDataAdapter(New SqlCommand("select * from DAT_service_Offerreply order by id", sqlCon))
             sqlDa.Fill(ds, "DAT_service_Offerreply")
             For Each row In ds.Tables(0).Rows
-                el.Add(New nordebex.objects.Status.Offerreply With {.Offerreply = row.Item("Offerreply").ToString, .Price = row.Item("Price").ToString, .DateTime = row.Item("DateTime"), .Comment = row.Item("Comment").ToString})
+                replies.Add(New nordebex.objects.Status.Offerreply With {.Offerreply = row.Item("Offerreply").ToString, .Price = row.Item("Price").ToString, .DateTime = row.Item("DateTime"), .Comment = row.Item("Comment").ToString})
             Next
         End Using
-        Return el
+        Return replies
     End Function
     ''' <summary>
     ''' Stores a partner's offer reply and returns the new id, or an "Error" text.
     ''' </summary>
     Public Function DATOfferreply(ByVal value As nordebex.objects.Status.Offerreply) As String
-        Dim Lis As New nordebex.objects.Status.Offerreply
         Using sqlCon = New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             sqlCon.Open()
             Dim SQLcmd = New SqlCommand("INSERT INTO DAT_service_Offerreply (Offerreply, Price, [DateTime], Comment) OUTPUT Inserted.id VALUES (@Offerreply, @Price, @DateTime, @Comment)", sqlCon)
