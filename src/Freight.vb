@@ -500,9 +500,9 @@ Public Class Freight
     ''' </summary>
     Public Function DanSSCCnr() As String
         Dim Nr As String
-        Dim R0 As String
-        Dim R1 As String
-        Dim R2 As String
+        Dim body As String
+        Dim checkDigit As String
+        Dim fullNumber As String
         Dim sscc As String
 
         Try
@@ -512,13 +512,13 @@ Public Class Freight
             ' The first counter digit appears twice: once in front of the fixed "5712239" and
             ' again inside the full 9 digits. That gives 1 + 7 + 9 = 17 characters. For example,
             ' "000001234" gives "05712239000001234".
-            R0 = Left(sscc, 1) & "5712239" & sscc
+            body = Left(sscc, 1) & "5712239" & sscc
 
-            R1 = SSCC_CheckCiffer(Left(R0, 17))
+            checkDigit = SSCC_CheckCiffer(Left(body, 17))
 
             ' For the example above, the weighted sum is 54 + 21 = 75, so the check digit is 5 and
             ' the result is "00057122390000012345".
-            R2 = "00" & Left(R0, 17) & R1
+            fullNumber = "00" & Left(body, 17) & checkDigit
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -526,7 +526,7 @@ Public Class Freight
             GoTo Udgang
         End Try
 
-        Nr = R2
+        Nr = fullNumber
 
         Udgang:
         Return Nr

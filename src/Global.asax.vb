@@ -11,9 +11,9 @@ Public Class WebApiApplication
         GlobalConfiguration.Configure(AddressOf WebApiConfig.Register)
     End Sub
 
-    Public Sub LoglException(ByVal exc As String)
+    Public Sub LogException(ByVal exc As String)
         NLog.GlobalDiagnosticsContext.Set("UserId", "")
-        NLog.GlobalDiagnosticsContext.Set("exc", exc.ToString())
+        NLog.GlobalDiagnosticsContext.Set("exc", exc)
         _logger.Error(exc, exc, Nothing)
         NLog.GlobalDiagnosticsContext.Clear()
     End Sub
