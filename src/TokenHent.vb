@@ -26,7 +26,7 @@ Public Class TokenHent
             da.Fill(ds, "DAT_Service_UserName")
             If ds.Tables(0).Rows.Count = 1 Then
                 replay.Token = Guid.NewGuid.ToString
-                replay.Expexpires = DateAdd(DateInterval.Day, 2, Today())
+                replay.Expexpires = Format(DateAdd(DateInterval.Day, 2, Today()), "yyyy-MM-dd HH:mm:ss")
 
                 Using conInsert As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
                     conInsert.Open()
