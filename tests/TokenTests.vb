@@ -9,7 +9,7 @@ Public Class TokenTests
         Dim ok = Site.Send("POST", "Token", New With {.Request = New With {.UserName = "anna", .Password = "right"}})
         Assert.Equal(HttpStatusCode.Accepted, ok.Status)
         Dim reply = JObject.Parse(ok.Body)
-        Assert.Equal(Today.AddDays(2), CDate(reply("Expexpires")))
+        Assert.Contains("""Expexpires"":""" & Today.AddDays(2).ToString("yyyy-MM-dd") & "T00:00:00""", ok.Body)
         Assert.Equal(1L, Site.Sql("SELECT COUNT(*) FROM DAT_Service_Token WHERE UserName = 'anna' AND Token = @p0", reply("Token").ToString()))
 
         Dim wrong = Site.Send("POST", "Token", New With {.Request = New With {.UserName = "anna", .Password = "wrong"}})
